@@ -23,9 +23,9 @@ class CSharpCrcTest
         Array tags = Enum.GetValues(typeof(CRC.CRCalgorithm));
         foreach (CRC.CRCalgorithm tag in tags)
         {
-            // Custom needs parameters from InitCustom and NotInitialized names no algorithm, so
-            // both are skipped.
-            if (tag != CRC.CRCalgorithm.Custom && tag != CRC.CRCalgorithm.NotInitialized)
+            // CRC_custom and CRC_custom2 take their parameters from InitCustom, and Init refuses
+            // them, so both are skipped.
+            if (tag != CRC.CRCalgorithm.CRC_custom && tag != CRC.CRCalgorithm.CRC_custom2)
             {
                 crc.Init(tag);
                 value = crc.GetFileCrc(fileName);
@@ -41,7 +41,7 @@ class CSharpCrcTest
 
         foreach (CRC.CRCalgorithm tag in tags)
         {
-            if (tag != CRC.CRCalgorithm.Custom && tag != CRC.CRCalgorithm.NotInitialized)
+            if (tag != CRC.CRCalgorithm.CRC_custom && tag != CRC.CRCalgorithm.CRC_custom2)
             {
                 crc.Init(tag);
                 // A fresh stream and reader for each algorithm, since a read leaves the previous
