@@ -22,7 +22,7 @@ class ISO_13239
 		// crcReflect(0x01, 8) gives 0x80.
 		for (i = 0; i < b; ++i)
 		{
-			if ((t & 1) == (uint)1)
+			if ((t & 1) == 1)
 				v |= crcBitmask((b-1) - i);
 			else 
 				v &= ~(crcBitmask((b - 1) - i));
@@ -37,7 +37,7 @@ class ISO_13239
     {
         // Built this way so that width 32 gives 0xFFFFFFFF without a shift by 32; width 16 gives
         // 0xFFFF.
-        return (((uint)1 << (width - 1)) - 1) << 1 | (uint)1;
+        return (((uint)1 << (width - 1)) - 1) << 1 | 1;
     }
 
 
@@ -142,7 +142,7 @@ class ISO_13239
                 crcNext(binaryReader.ReadByte());
             }
         }
-        catch (EndOfStreamException e)
+        catch (EndOfStreamException)
         {
             // readed whole file
         }
@@ -531,7 +531,7 @@ public class CRC
 
 	private uint crcWideMask()
 	{
-		return ((uint) (1 << (cm_width-1)) - 1) << 1 | (uint) 1;
+		return ((uint) (1 << (cm_width-1)) - 1) << 1 | 1;
 	}
 
 	// reflection is a requirement for the direct algorithm
@@ -542,7 +542,7 @@ public class CRC
 
 		for (i=0; i<b; i++)
 		{
-			if ((t & 1)!=0L)
+			if ((t & 1)!=0)
 				v |=	crcBitmask((b-1) - i);
 			else 
 				v &=	~(crcBitmask((b - 1) - i));
@@ -582,7 +582,7 @@ public class CRC
 			crcNext(binaryReader.ReadByte());
 		}
 		}
-		catch (EndOfStreamException e)
+		catch (EndOfStreamException)
 		{
 			// readed whole file
 		}
@@ -667,7 +667,7 @@ internal class CRC_CCITT
 	/// </summary>
 	private uint WideMask(int width)
 	{
-		return ((uint) (1 << (width-1)) - 1) << 1 | (uint) 1;
+		return ((uint) (1 << (width-1)) - 1) << 1 | 1;
 	}
 
 	private uint Bitmask(int offset)
@@ -683,25 +683,25 @@ internal class CRC_CCITT
 	/// </summary>
 	private uint OneByte(uint startcrc, byte b, int width)
 	{	
-		uint MsByte = Bitmask(	_width - 1);
+		uint MsBit = Bitmask(	_width - 1);
 		uint Ob = b;
 
 		if ( _reflectIn )
-			Ob = (byte) Reflect(Ob, 8);
+			Ob = Reflect(Ob, 8);
 
 		for ( int k = 0; k < width; ++k )
 		{
-			uint HiBit = startcrc & MsByte;
+			uint HiBit = startcrc & MsBit;
 
 			startcrc <<= 1;
 			// Message bits are taken from the highest of the width bits down, so with width 8 bit
 			// 7 goes in first.
 			uint xorBit = Ob & Bitmask(	width - 1 - k ); // if "1" hits top bit -- it's our bit to work with!
-			if(  xorBit != (byte)0 )
+			if(  xorBit != 0 )
 				xorBit = 1;
 			startcrc |= xorBit;
 
-			if( HiBit != (byte)0 ) 
+			if( HiBit != 0 ) 
 				startcrc ^= _poly;
 
 			// Keeps the register within _width bits after the left shift; _width must be from 1 to
@@ -717,18 +717,17 @@ internal class CRC_CCITT
 		// can still be added afterwards.
 		get
 		{
-			int	width = _width;
 			uint tcrc = _crc;
 
 			// Flushes width zero bits. For width 16 that is two zero bytes; for width 12 it is one
 			// zero byte here plus 4 zero bits below.
-			for (int i=0;i<width/8;++i)
+			for (int i=0;i<_width/8;++i)
 			{
 				tcrc = OneByte(tcrc, 0, 8);
 			}
-			if( (width % 8) != 0 )
+			if( (_width % 8) != 0 )
 			{
-				tcrc = OneByte(tcrc, 0, width % 8);
+				tcrc = OneByte(tcrc, 0, _width % 8);
 			}
 
 			if ( _reflectOut )
