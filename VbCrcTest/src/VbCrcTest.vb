@@ -1,4 +1,4 @@
-Imports crc
+Imports CRC
 
 Module VbCrcTest
 
@@ -16,8 +16,7 @@ Module VbCrcTest
             Exit Sub
         End If
 
-        ' GetValue returns Object, which is assigned to a String here without an explicit cast.
-        Fn = args.GetValue(1)
+        Fn = args(1)
         Console.WriteLine("File: {0}", Fn)
         ' One calculator object serves every pass; each Init or InitCustom below switches the
         ' variant before the next checksum is taken.
@@ -49,7 +48,7 @@ Module VbCrcTest
         crcfn = crcCalc.GetFileCrc(Fn)
         Console.WriteLine("CRC16_ccitt_29B1:      0x{0:X8}", crcfn)
 
-        crcCalc.InitCustom(1, 16, UInt32.Parse(32773), True, True, UInt32.Parse(0), UInt32.Parse(0))
+        crcCalc.InitCustom(1, 16, 32773, True, True, 0, 0)
         crcfn = crcCalc.GetFileCrc(Fn)
         Console.WriteLine("Custom:      0x{0:X8}", crcfn)
 
@@ -68,22 +67,22 @@ Module VbCrcTest
         Console.WriteLine("CRC8:          0x{0:X8}", crcfn)
 
         Dim i As Byte
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), False, False, UInt32.Parse(0), UInt32.Parse(0))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), False, True, UInt32.Parse(0), UInt32.Parse(0))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), True, False, UInt32.Parse(0), UInt32.Parse(0))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), True, True, UInt32.Parse(0), UInt32.Parse(0))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), False, False, UInt32.Parse(255), UInt32.Parse(0))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), False, True, UInt32.Parse(255), UInt32.Parse(0))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), True, False, UInt32.Parse(255), UInt32.Parse(0))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), True, True, UInt32.Parse(255), UInt32.Parse(0))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), False, False, UInt32.Parse(0), UInt32.Parse(255))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), False, True, UInt32.Parse(0), UInt32.Parse(255))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), True, False, UInt32.Parse(0), UInt32.Parse(255))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), True, True, UInt32.Parse(0), UInt32.Parse(255))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), False, False, UInt32.Parse(255), UInt32.Parse(255))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), False, True, UInt32.Parse(255), UInt32.Parse(255))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), True, False, UInt32.Parse(255), UInt32.Parse(255))
-        crcCalc.InitCustom(1, 8, UInt32.Parse(28), True, True, UInt32.Parse(255), UInt32.Parse(255))
+        crcCalc.InitCustom(1, 8, 28, False, False, 0, 0)
+        crcCalc.InitCustom(1, 8, 28, False, True, 0, 0)
+        crcCalc.InitCustom(1, 8, 28, True, False, 0, 0)
+        crcCalc.InitCustom(1, 8, 28, True, True, 0, 0)
+        crcCalc.InitCustom(1, 8, 28, False, False, 255, 0)
+        crcCalc.InitCustom(1, 8, 28, False, True, 255, 0)
+        crcCalc.InitCustom(1, 8, 28, True, False, 255, 0)
+        crcCalc.InitCustom(1, 8, 28, True, True, 255, 0)
+        crcCalc.InitCustom(1, 8, 28, False, False, 0, 255)
+        crcCalc.InitCustom(1, 8, 28, False, True, 0, 255)
+        crcCalc.InitCustom(1, 8, 28, True, False, 0, 255)
+        crcCalc.InitCustom(1, 8, 28, True, True, 0, 255)
+        crcCalc.InitCustom(1, 8, 28, False, False, 255, 255)
+        crcCalc.InitCustom(1, 8, 28, False, True, 255, 255)
+        crcCalc.InitCustom(1, 8, 28, True, False, 255, 255)
+        crcCalc.InitCustom(1, 8, 28, True, True, 255, 255)
 
         ' Each pass gets a new stream and reader over the same buffer, starting at offset 0, so no
         ' reading done in an earlier pass carries over.
@@ -93,7 +92,7 @@ Module VbCrcTest
         crcfn = crcCalc.GetStreamCrc(br)
         Console.WriteLine("CRC8:          0x{0:X8}", crcfn)
 
-        crcCalc.InitCustom(1, 8, UInt32.Parse(7), True, True, UInt32.Parse(0), UInt32.Parse(0))
+        crcCalc.InitCustom(1, 8, 7, True, True, 0, 0)
 
         ms = New System.IO.MemoryStream(tmpBuffer)
         br = New System.IO.BinaryReader(ms)
@@ -101,7 +100,7 @@ Module VbCrcTest
         crcfn = crcCalc.GetStreamCrc(br)
         Console.WriteLine("CRC8:          0x{0:X8}", crcfn)
 
-        crcCalc.InitCustom(1, 8, UInt32.Parse(7), False, True, UInt32.Parse(0), UInt32.Parse(0))
+        crcCalc.InitCustom(1, 8, 7, False, True, 0, 0)
 
         ms = New System.IO.MemoryStream(tmpBuffer)
         br = New System.IO.BinaryReader(ms)
@@ -109,7 +108,7 @@ Module VbCrcTest
         crcfn = crcCalc.GetStreamCrc(br)
         Console.WriteLine("CRC8:          0x{0:X8}", crcfn)
 
-        crcCalc.InitCustom(1, 8, UInt32.Parse(7), True, False, UInt32.Parse(0), UInt32.Parse(0))
+        crcCalc.InitCustom(1, 8, 7, True, False, 0, 0)
 
         ms = New System.IO.MemoryStream(tmpBuffer)
         br = New System.IO.BinaryReader(ms)
@@ -159,7 +158,7 @@ Module VbCrcTest
         Console.WriteLine("CRC16_ccitt_29B1:      0x{0:X8}", crcfn)
 
 
-        crcCalc.InitCustom(1, 16, UInt32.Parse(32773), True, True, UInt32.Parse(0), UInt32.Parse(0))
+        crcCalc.InitCustom(1, 16, 32773, True, True, 0, 0)
 
         ms = New System.IO.MemoryStream(tmpBuffer)
         br = New System.IO.BinaryReader(ms)
